@@ -163,7 +163,7 @@ Public Class EpsonRT
                     result = txtReader.ReadToEnd()
                 End Using
             End Using
-            Dim lEpsonReponse As EpsonResponse_Base = New EpsonResponse_Base(result)
+            Dim lEpsonReponse As ZReportResponse = New ZReportResponse(result)
             ' Returns True or throws, so a caller can treat any normal return as success.
             If lEpsonReponse.success Then
                 Return lEpsonReponse.success
@@ -248,12 +248,12 @@ Public Class EpsonRT
                 End Using
             End Using
             ' The receipt number is parsed from the proxy reply using ParseDateTimeString.
-            Dim lEpsonReponse = New EpsonResponse_ReceiptNumber(result, ParseDateTimeString)
+            Dim lEpsonReponse = New FiscalReceiptResponse(result, ParseDateTimeString)
             'controllo errori
             If lEpsonReponse.success Then
                 ' The number is returned only on success; every failure path throws, so an empty
                 ' return is never a failure signal.
-                sReturnNumber = lEpsonReponse.GetReceiptNumber()
+                sReturnNumber = lEpsonReponse.GetFiscalReceiptKey()
             Else
                 Throw New Exception("Errore Chiamata Stampa " & lEpsonReponse.ToString())
             End If
@@ -296,7 +296,7 @@ Public Class EpsonRT
                     result = txtReader.ReadToEnd()
                 End Using
             End Using
-            Dim lEpsonResponse As EpsonResponse_Base = New EpsonResponse_Base(result)
+            Dim lEpsonResponse As ZReportResponse = New ZReportResponse(result)
             ' As in the other report calls, the result is True or an exception.
             If lEpsonResponse.success Then
                 Return lEpsonResponse.success
@@ -336,7 +336,7 @@ Public Class EpsonRT
                 End Using
             End Using
             ' Only the success flag of this reply is used.
-            Dim lEpsonReponse As EpsonResponse_Comando = New EpsonResponse_Comando(result)
+            Dim lEpsonReponse As StatusResponse = New StatusResponse(result)
             'controllo errori
             If Not lEpsonReponse.success Then
                 Throw New Exception("Errore Chiamata Stampa" & lEpsonReponse.ToString())
@@ -376,7 +376,7 @@ Public Class EpsonRT
                     result = txtReader.ReadToEnd()
                 End Using
             End Using
-            Dim lEpsonReponse As EpsonResponse_Base = New EpsonResponse_Base(result)
+            Dim lEpsonReponse As ZReportResponse = New ZReportResponse(result)
             'controllo errori
             If lEpsonReponse.success Then
                 Return lEpsonReponse.success
@@ -417,7 +417,7 @@ Public Class EpsonRT
                     result = txtReader.ReadToEnd()
                 End Using
             End Using
-            Dim lEpsonReponse As EpsonResponse_Base = New EpsonResponse_Base(result)
+            Dim lEpsonReponse As ZReportResponse = New ZReportResponse(result)
             'controllo errori
             If lEpsonReponse.success Then
                 Return lEpsonReponse.success
@@ -458,7 +458,7 @@ Public Class EpsonRT
                     result = txtReader.ReadToEnd()
                 End Using
             End Using
-            Dim lEpsonReponse As EpsonResponse_deviceType = New EpsonResponse_deviceType(result)
+            Dim lEpsonReponse As RealTimeStatusResponse = New RealTimeStatusResponse(result)
             'controllo errori
             If lEpsonReponse.success Then
                 ' Returns the device type on success and throws otherwise.
@@ -499,7 +499,7 @@ Public Class EpsonRT
                 End Using
             End Using
             ' These calls do not touch Occupata; they rely on running inside a caller's Try.
-            Dim lEpsonReponse As EpsonResponse_dataDatiSegreteApparecchio = New EpsonResponse_dataDatiSegreteApparecchio(result)
+            Dim lEpsonReponse As PrinterResponse = New PrinterResponse(result)
 
             If Not lEpsonReponse.success Then
                 Throw New Exception("Errore in setEmail  " & lEpsonReponse.ToString())
@@ -526,7 +526,7 @@ Public Class EpsonRT
                 result = txtReader.ReadToEnd()
             End Using
         End Using
-        Dim lEpsonReponse As EpsonResponse_dataDatiSegreteApparecchio = New EpsonResponse_dataDatiSegreteApparecchio(result)
+        Dim lEpsonReponse As PrinterResponse = New PrinterResponse(result)
 
         If Not lEpsonReponse.success Then
             Throw New Exception("Errore in setEmail  " & lEpsonReponse.ToString())
@@ -556,10 +556,10 @@ Public Class EpsonRT
                     result = txtReader.ReadToEnd()
                 End Using
             End Using
-            Dim lEpsonReponse As EpsonResponse_dataDatiSegreteApparecchio = New EpsonResponse_dataDatiSegreteApparecchio(result)
+            Dim lEpsonReponse As PrinterResponse = New PrinterResponse(result)
             If lEpsonReponse.success Then
                 ' The serial is extracted from the reply according to sTipoDispositivo.
-                Return lEpsonReponse.getGetNumeroSeriale(sTipoDispositivo)
+                Return lEpsonReponse.ReorderResponseData(sTipoDispositivo)
             Else
                 Throw New Exception("Errore Chiamata Stampa" & lEpsonReponse.ToString())
             End If
@@ -600,7 +600,7 @@ Public Class EpsonRT
                     result = txtReader.ReadToEnd()
                 End Using
             End Using
-            Dim lEpsonReponse As EpsonResponse_Comando = New EpsonResponse_Comando(result)
+            Dim lEpsonReponse As StatusResponse = New StatusResponse(result)
             If Not lEpsonReponse.success Then
                 Throw New Exception("Errore Chiamata Stampa" & lEpsonReponse.ToString())
             End If
@@ -646,7 +646,7 @@ Public Class EpsonRT
 
             ' True on success, otherwise an exception; this method never returns False after a
             ' completed request.
-            Dim lEpsonReponse As EpsonResponse_Annullo = New EpsonResponse_Annullo(result)
+            Dim lEpsonReponse As PrinterStatusResponse = New PrinterStatusResponse(result)
 
             If lEpsonReponse.success Then
                 Return lEpsonReponse.success
@@ -687,11 +687,11 @@ Public Class EpsonRT
                     result = txtReader.ReadToEnd()
                 End Using
             End Using
-            Dim lEpsonReponse As EpsonResponse_printerDateTime = New EpsonResponse_printerDateTime(result)
+            Dim lEpsonReponse As PrinterDateTimeResponse = New PrinterDateTimeResponse(result)
             If lEpsonReponse.success Then
                 ' The date is returned on success; failures throw, so the caller never gets
                 ' Nothing back from a completed request.
-                Return New Date?(lEpsonReponse.GetData())
+                Return New Date?(lEpsonReponse.ToDateTime())
             Else
                 Throw New Exception("Errore Chiamata Stampa" & lEpsonReponse.ToString())
             End If
@@ -794,23 +794,23 @@ Public Class EpsonRT
         sstringa += "<directIO command=""1100"" data=""," & OperatoreToStringLow() & ",0"" />"
         'Body dello scontrino
         For Each oItem As Item In Me._Items
-            Select Case oItem.ItemType
-                Case Item.ItemTypeEnum.TextLine
-                    ' Positive and negative quantities both print the absolute value, so the sign
-                    ' of the quantity never reaches the printer.
+            Select Case oItem.ItemUDGType
+                Case Item.ItemUDGTypeValues.YPrintedItem
+                    ' A positive quantity is a sale line; a negative one is a refund line sent
+                    ' with the absolute value.
                     If (oItem.Quantity > 0) Then
                         ' Price uses the current culture and then swaps a comma for a dot, so
                         ' 12,50 becomes "12.50" under Italian settings. Decimal.ToString() adds no
                         ' thousands separators.
                         sstringa &= "<printRecItem justification = """ & OperatoreToStringLow(True) & """ description=""" & CleanText(oItem.Description) & """ quantity=""" & oItem.Quantity.ToString & """ unitPrice=""" & oItem.Price.ToString.Replace(",", ".") & """ department=""" & oItem.Vat.ToString & """/>"
                     ElseIf (oItem.Quantity < 0) Then
-                        sstringa &= "<printRecItem justification = """ & OperatoreToStringLow(True) & """ description=""" & CleanText(oItem.Description) & """ quantity=""" & (oItem.Quantity * -1).ToString & """ unitPrice=""" & oItem.Price.ToString.Replace(",", ".") & """ department=""" & oItem.Vat.ToString & """/>"
+                        sstringa &= "<printRecRefund justification = """ & OperatoreToStringLow(True) & """ description=""" & CleanText(oItem.Description) & """ quantity=""" & (oItem.Quantity * -1).ToString & """ unitPrice=""" & oItem.Price.ToString.Replace(",", ".") & """ department=""" & oItem.Vat.ToString & """/>"
                     Else
                         ' A zero quantity aborts the whole receipt before anything is sent,
                         ' because the document is built before the request is made.
                         Throw New Exception("Uuuupssss, un valore di quantita a zero, nn posso onorare la stampa")
                     End If
-                Case Item.ItemTypeEnum.SimpleText
+                Case Item.ItemUDGTypeValues.NPrintedItem
                     ' Plain text lines are escaped with SecurityElement.Escape, not CleanText, so
                     ' commas and non-ASCII characters are kept.
                     sstringa &= "<directIO command=""1800"" data="",0," & OperatoreToStringLow() & "," & SecurityElement.Escape(oItem.Description) & ",1,1"" />"
@@ -880,12 +880,12 @@ Public Class EpsonRT
         ' The date format is fixed here. The unquoted T is a literal because it is not a format
         ' specifier, and changing ParseDateTimeString has no effect on this document. A "#" in the
         ' receipt number is removed before escaping.
-        Dim sReceiptData As String = "<receiptData>" & sNumeroDocumento & "</receiptData><printerDateTime>" & oData.ToString("yyyy-MM-ddTHH:mm:ss") & "</printerDateTime><printerSerial>" & SecurityElement.Escape(sSeriale)
+        Dim sReceiptData As String = "<receiptData>" & sNumeroDocumento & "</receiptData><printerDateTime>" & oData.ToString("yyyy-MM-ddTHH:mm:ss") & "</printerDateTime><printerSerial>" & SecurityElement.Escape(sSeriale) & "</printerSerial>"
 
         Dim oReturn As XmlDocument = New XmlDocument()
         Dim sString As String = "<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Header/><s:Body xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema\"">"
         sString &= "<printerCommand xmlns=""http://www.epson-pos.com/schemas/2011/03/epos-print"">"
-        sString &= "<directIO command=""1790"" data="",4," & OperatoreToStringLow() & ",7,1.00,,,187,1,," & vbTab & sReceiptData & """/>"
+        sString &= "<directIO command=""1790"" data="",4," & OperatoreToStringLow() & ",7,1.00,,,187,1,," & vbTab & SecurityElement.Escape(sReceiptData) & """/>"
         sString &= "<directIO command=""1020"" data=""""/>"
         sString &= "<directIO command=""770"" data=""""/>"
         sString &= "</printerCommand>"

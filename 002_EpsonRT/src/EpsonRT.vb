@@ -581,8 +581,8 @@ Public Class EpsonRT
     End Function
 
     ''' <summary>
-    ''' When an IP is given, the request is addressed to that IP and routed through the host of
-    ''' IndirizzoHttp as a proxy. Otherwise the URL is used as it is. Every caller here passes
+    ''' When an IP is given, the request is addressed to that IP and routed through the host (and
+    ''' port) of IndirizzoHttp as a proxy. Otherwise the URL is used as it is. Every caller here passes
     ''' an empty action, so no SOAPAction header is added.
     ''' </summary>
     Private Function CreateWebRequest(url As String, action As String, ip As String) As Net.HttpWebRequest
@@ -591,7 +591,7 @@ Public Class EpsonRT
         If Not String.IsNullOrEmpty(ip) Then
             Dim uri As Uri = New UriBuilder(url).Uri
             myWebRequest = Net.WebRequest.Create(uri.Scheme & "://" & ip & "/" & uri.PathAndQuery)
-            myWebRequest.Proxy = New Net.WebProxy(uri.Host, False)
+            myWebRequest.Proxy = New Net.WebProxy(uri.Authority, False)
         Else
             myWebRequest = Net.WebRequest.Create(url)
         End If

@@ -34,7 +34,7 @@ Class StatusResponse
 
         ' The "//" search matches anywhere in the document and keeps only the first match in
         ' document order.
-        Dim nRes As XmlElement = xDoc.SelectSingleNode("//response:response")
+        Dim nRes As XmlElement = xDoc.SelectSingleNode("//response:response", nameSpaceManager)
 
         ' The attribute text is converted to Boolean by Visual Basic's implicit conversion, so
         ' only text that conversion accepts, such as "true" or "false", gets through.
@@ -43,12 +43,12 @@ Class StatusResponse
         _status = GetResponseAttribute(nRes, "status")
         ' A missing element gives String.Empty, so callers cannot tell an absent element from an
         ' empty one.
-        _lastCommand = GetInnerText(xDoc.SelectSingleNode("//response:lastcommand"))
+        _lastCommand = GetInnerText(xDoc.SelectSingleNode("//response:lastcommand", nameSpaceManager))
 
-        _cpuRel = GetInnerText(xDoc.SelectSingleNode("//response:cpurel"))
-        _mfRel = GetInnerText(xDoc.SelectSingleNode("//response:mfrel"))
-        _mfStatus = GetInnerText(xDoc.SelectSingleNode("//response:mfstatus"))
-        _fpStatus = GetInnerText(xDoc.SelectSingleNode("//response:fpstatus"))
+        _cpuRel = GetInnerText(xDoc.SelectSingleNode("//response:cpurel", nameSpaceManager))
+        _mfRel = GetInnerText(xDoc.SelectSingleNode("//response:mfrel", nameSpaceManager))
+        _mfStatus = GetInnerText(xDoc.SelectSingleNode("//response:mfstatus", nameSpaceManager))
+        _fpStatus = GetInnerText(xDoc.SelectSingleNode("//response:fpstatus", nameSpaceManager))
 
     End Sub
 
@@ -189,24 +189,24 @@ Class RealTimeStatusResponse
         nameSpaceManager.AddNamespace("s", "http://schemas.xmlsoap.org/soap/envelope/")
         nameSpaceManager.AddNamespace("response", "http://www.epson-pos.com/schemas/2011/03/epos-print")
 
-        Dim nRes As XmlElement = xDoc.SelectSingleNode("//response:response")
+        Dim nRes As XmlElement = xDoc.SelectSingleNode("//response:response", nameSpaceManager)
 
         _success = GetResponseAttribute(nRes, "success")
         _code = GetResponseAttribute(nRes, "code")
         _status = GetResponseAttribute(nRes, "status")
-        _lastCommand = GetInnerText(xDoc.SelectSingleNode("//response:lastcommand"))
+        _lastCommand = GetInnerText(xDoc.SelectSingleNode("//response:lastcommand", nameSpaceManager))
 
-        _rtType = GetInnerText(xDoc.SelectSingleNode("//response:rttype"))
-        _rtMainStatus = GetInnerText(xDoc.SelectSingleNode("//response:rtmainstatus"))
-        _rtSubStatus = GetInnerText(xDoc.SelectSingleNode("//response:rtsubstatus"))
-        _rtDailyOpen = GetInnerText(xDoc.SelectSingleNode("//response:rtdaiyopen"))
-        _rtNoWorkingPeriod = GetInnerText(xDoc.SelectSingleNode("//response:rtnoworkingperiod"))
-        _rtFileToSend = GetInnerText(xDoc.SelectSingleNode("//response:rtfiletosend"))
-        _rtOldFileToSend = GetInnerText(xDoc.SelectSingleNode("//response:rtoldfiletosend"))
-        _rtFileRejected = GetInnerText(xDoc.SelectSingleNode("//response:rtfilerejected"))
-        _rtExpiryCD = GetInnerText(xDoc.SelectSingleNode("//response:rtexpirycd"))
-        _rtTrainingMode = GetInnerText(xDoc.SelectSingleNode("//response:rttrainingmode"))
-        _rtUpgradeResult = GetInnerText(xDoc.SelectSingleNode("//response:rtupgradeResult"))
+        _rtType = GetInnerText(xDoc.SelectSingleNode("//response:rttype", nameSpaceManager))
+        _rtMainStatus = GetInnerText(xDoc.SelectSingleNode("//response:rtmainstatus", nameSpaceManager))
+        _rtSubStatus = GetInnerText(xDoc.SelectSingleNode("//response:rtsubstatus", nameSpaceManager))
+        _rtDailyOpen = GetInnerText(xDoc.SelectSingleNode("//response:rtdailyopen", nameSpaceManager))
+        _rtNoWorkingPeriod = GetInnerText(xDoc.SelectSingleNode("//response:rtnoworkingperiod", nameSpaceManager))
+        _rtFileToSend = GetInnerText(xDoc.SelectSingleNode("//response:rtfiletosend", nameSpaceManager))
+        _rtOldFileToSend = GetInnerText(xDoc.SelectSingleNode("//response:rtoldfiletosend", nameSpaceManager))
+        _rtFileRejected = GetInnerText(xDoc.SelectSingleNode("//response:rtfilerejected", nameSpaceManager))
+        _rtExpiryCD = GetInnerText(xDoc.SelectSingleNode("//response:rtexpirycd", nameSpaceManager))
+        _rtTrainingMode = GetInnerText(xDoc.SelectSingleNode("//response:rttrainingmode", nameSpaceManager))
+        _rtUpgradeResult = GetInnerText(xDoc.SelectSingleNode("//response:rtupgradeResult", nameSpaceManager))
 
     End Sub
 
@@ -374,18 +374,18 @@ Class ZReportResponse
         nameSpaceManager.AddNamespace("s", "http://schemas.xmlsoap.org/soap/envelope/")
         nameSpaceManager.AddNamespace("response", "http://www.epson-pos.com/schemas/2011/03/epos-print")
 
-        Dim nRes As XmlElement = xDoc.SelectSingleNode("//response:response")
+        Dim nRes As XmlElement = xDoc.SelectSingleNode("//response:response", nameSpaceManager)
 
         _success = GetResponseAttribute(nRes, "success")
         _code = GetResponseAttribute(nRes, "code")
         _status = GetResponseAttribute(nRes, "status")
-        _lastCommand = GetInnerText(xDoc.SelectSingleNode("//response:lastcommand"))
+        _lastCommand = GetInnerText(xDoc.SelectSingleNode("//response:lastcommand", nameSpaceManager))
 
-        _printerStatus = GetInnerText(xDoc.SelectSingleNode("//response:PrinterStatus"))
-        _zRepNumber = GetInnerText(xDoc.SelectSingleNode("//response:ZRepNumber"))
+        _printerStatus = GetInnerText(xDoc.SelectSingleNode("//response:PrinterStatus", nameSpaceManager))
+        _zRepNumber = GetInnerText(xDoc.SelectSingleNode("//response:ZRepNumber", nameSpaceManager))
         ' Kept as raw text so that the device's formatting is preserved. GetDailyAmountValue does
         ' the numeric conversion.
-        _dailyAmount = GetInnerText(xDoc.SelectSingleNode("//response:DailyAmount"))
+        _dailyAmount = GetInnerText(xDoc.SelectSingleNode("//response:DailyAmount", nameSpaceManager))
 
     End Sub
 

@@ -20,14 +20,14 @@ Friend Class PrinterStatusResponse
         Dim doc As New Xml.XmlDocument
         doc.LoadXml(xmlResponse)
         Dim nsmgr As New Xml.XmlNamespaceManager(doc.NameTable)
-        nsmgr.AddNamespace("xmlns", "http://www.epson-pos.com/schemas/2011/03/epos-print")
+        nsmgr.AddNamespace("epos", "http://www.epson-pos.com/schemas/2011/03/epos-print")
         nsmgr.AddNamespace("s", "http://schemas.xmlsoap.org/soap/envelope/")
-        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response")
+        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/epos:response", nsmgr)
         success = CBool(SafeGetElementAttribute(xmlResponseNode, "success"))
         code = SafeGetElementAttribute(xmlResponseNode, "code")
         status = SafeGetElementAttribute(xmlResponseNode, "status")
-        lastCommand = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:lastCommand"))
-        printerStatus = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:printerStatus"))
+        lastCommand = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:lastCommand", nsmgr))
+        printerStatus = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:printerStatus", nsmgr))
     End Sub
 
     ''' <summary>
@@ -92,22 +92,22 @@ Friend Class FiscalReceiptResponse
         Dim doc As New Xml.XmlDocument
         doc.LoadXml(xmlResponse)
         Dim nsmgr As New Xml.XmlNamespaceManager(doc.NameTable)
-        nsmgr.AddNamespace("xmlns", "http://www.epson-pos.com/schemas/2011/03/epos-print")
+        nsmgr.AddNamespace("epos", "http://www.epson-pos.com/schemas/2011/03/epos-print")
         nsmgr.AddNamespace("s", "http://schemas.xmlsoap.org/soap/envelope/")
-        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response")
+        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/epos:response", nsmgr)
         success = CBool(SafeGetElementAttribute(xmlResponseNode, "success"))
         code = SafeGetElementAttribute(xmlResponseNode, "code")
         status = SafeGetElementAttribute(xmlResponseNode, "status")
-        lastCommand = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:lastCommand"))
-        printerStatus = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:printerStatus"))
-        fiscalReceiptNumber = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:fiscalReceiptNumber"))
-        fiscalReceiptAmount = SafeGetNodeDecimalContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:fiscalReceiptAmount"))
+        lastCommand = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:lastCommand", nsmgr))
+        printerStatus = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:printerStatus", nsmgr))
+        fiscalReceiptNumber = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:fiscalReceiptNumber", nsmgr))
+        fiscalReceiptAmount = SafeGetNodeDecimalContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:fiscalReceiptAmount", nsmgr))
         fiscalReceiptDateTime = SafeConvertDateTime(
-            SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:fiscalReceiptDate")),
-            SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:fiscalReceiptTime")),
+            SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:fiscalReceiptDate", nsmgr)),
+            SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:fiscalReceiptTime", nsmgr)),
             dateFormat
         )
-        zRepNumber = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:zRepNumber"))
+        zRepNumber = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:zRepNumber", nsmgr))
     End Sub
 
     Private Function SafeGetElementAttribute(xn As Xml.XmlElement, attrName As String) As String
@@ -213,17 +213,17 @@ Friend Class PrinterDateTimeResponse
         Dim doc As New Xml.XmlDocument
         doc.LoadXml(xmlResponse)
         Dim nsmgr As New Xml.XmlNamespaceManager(doc.NameTable)
-        nsmgr.AddNamespace("xmlns", "http://www.epson-pos.com/schemas/2011/03/epos-print")
+        nsmgr.AddNamespace("epos", "http://www.epson-pos.com/schemas/2011/03/epos-print")
         nsmgr.AddNamespace("s", "http://schemas.xmlsoap.org/soap/envelope/")
-        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response")
+        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/epos:response", nsmgr)
         success = CBool(SafeGetElementAttribute(xmlResponseNode, "success"))
         code = SafeGetElementAttribute(xmlResponseNode, "code")
         [status] = SafeGetElementAttribute(xmlResponseNode, "status")
-        day = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:day"))
-        month = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:month"))
-        year = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:year"))
-        hour = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:hour"))
-        minute = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/xmlns:response/xmlns:minute"))
+        day = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:day", nsmgr))
+        month = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:month", nsmgr))
+        year = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:year", nsmgr))
+        hour = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:hour", nsmgr))
+        minute = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:minute", nsmgr))
     End Sub
 
     Private Function SafeGetElementAttribute(xn As Xml.XmlElement, attrName As String) As String

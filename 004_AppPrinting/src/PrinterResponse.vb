@@ -12,7 +12,7 @@ Friend Class PrinterResponse
 		nsManager.AddNamespace("soapenv", "http://schemas.xmlsoap.org/soap/envelope/")
 		nsManager.AddNamespace("spg", "http://www.brarevia.org/Schemas/2001/")
 
-		Dim responseNode = CType(doc.SelectSingleNode("/soapenv:Envelope/soapenv:Body/spg:Response"), System.Xml.XmlElement)
+		Dim responseNode = CType(doc.SelectSingleNode("/soapenv:Envelope/soapenv:Body/spg:Response", nsManager), System.Xml.XmlElement)
 		' The success attribute must hold text that CBool can convert, such as "true" or a number.
 		m_success = CBool(GetAttr(responseNode, "success"))
 		' code and status are Nothing when no Response element exists. They are an empty string
@@ -20,10 +20,10 @@ Friend Class PrinterResponse
 		m_code = GetAttr(responseNode, "code")
 		m_status = GetAttr(responseNode, "status")
 		' A missing child element yields an empty string, never Nothing.
-		m_lastCommand = GetText(CType(doc.SelectSingleNode("/soapenv:Envelope/soapenv:Body/spg:Response/spg:LastCommand"), System.Xml.XmlElement))
-		m_printerStatus = GetText(CType(doc.SelectSingleNode("/soapenv:Envelope/soapenv:Body/spg:Response/spg:PrinterStatus"), System.Xml.XmlElement))
-		m_responseCommand = GetText(CType(doc.SelectSingleNode("/soapenv:Envelope/soapenv:Body/spg:Response/spg:ResponseCommand"), System.Xml.XmlElement))
-		m_responseData = GetText(CType(doc.SelectSingleNode("/soapenv:Envelope/soapenv:Body/spg:Response/spg:ResponseData"), System.Xml.XmlElement))
+		m_lastCommand = GetText(CType(doc.SelectSingleNode("/soapenv:Envelope/soapenv:Body/spg:Response/spg:LastCommand", nsManager), System.Xml.XmlElement))
+		m_printerStatus = GetText(CType(doc.SelectSingleNode("/soapenv:Envelope/soapenv:Body/spg:Response/spg:PrinterStatus", nsManager), System.Xml.XmlElement))
+		m_responseCommand = GetText(CType(doc.SelectSingleNode("/soapenv:Envelope/soapenv:Body/spg:Response/spg:ResponseCommand", nsManager), System.Xml.XmlElement))
+		m_responseData = GetText(CType(doc.SelectSingleNode("/soapenv:Envelope/soapenv:Body/spg:Response/spg:ResponseData", nsManager), System.Xml.XmlElement))
 	End Sub
 
 	Public ReadOnly Property success() As Boolean
