@@ -206,7 +206,7 @@ Class RealTimeStatusResponse
         _rtFileRejected = GetInnerText(xDoc.SelectSingleNode("//response:rtfilerejected", nameSpaceManager))
         _rtExpiryCD = GetInnerText(xDoc.SelectSingleNode("//response:rtexpirycd", nameSpaceManager))
         _rtTrainingMode = GetInnerText(xDoc.SelectSingleNode("//response:rttrainingmode", nameSpaceManager))
-        _rtUpgradeResult = GetInnerText(xDoc.SelectSingleNode("//response:rtupgradeResult", nameSpaceManager))
+        _rtUpgradeResult = GetInnerText(xDoc.SelectSingleNode("//response:rtupgraderesult", nameSpaceManager))
 
     End Sub
 
