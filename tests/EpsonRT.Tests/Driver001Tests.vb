@@ -1,21 +1,11 @@
-Imports StandInPrinter
 Imports Xunit
 Imports Driver = EpsonRT20.EpsonRT
 
 ''' <summary>001's jobs through its public EpsonRT, against the stand-in printer.</summary>
 Public Class Driver001Tests
-    Implements IDisposable
+    Inherits StandInTests
 
-    Private ReadOnly printer As New Printer(0)
     Private ReadOnly driver As New Driver("http://127.0.0.1:" & printer.Port)
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        printer.Dispose()
-    End Sub
-
-    Private Function Sent() As String
-        Return printer.Received.Last().Body
-    End Function
 
     <Fact>
     Public Sub Display_ShowsTheTextCutAt40()

@@ -1,22 +1,12 @@
-Imports StandInPrinter
 Imports Xunit
 Imports Driver = EpsonRT.EpsonRT
 
 ''' <summary>002's jobs through its public EpsonRT, against the stand-in printer. Its receipt opens
 ''' the trial box, since no key is set, and the box is closed as a user would.</summary>
 Public Class Driver002Tests
-    Implements IDisposable
+    Inherits StandInTests
 
-    Private ReadOnly printer As New Printer(0)
     Private ReadOnly driver As New Driver("http://127.0.0.1:" & printer.Port)
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        printer.Dispose()
-    End Sub
-
-    Private Function Sent() As String
-        Return printer.Received.Last().Body
-    End Function
 
     Private Function Builder(lottery As String, abbuono As Decimal) As String
         Return CType(CallPrivate(driver, "CreateSoapEnvelopeReceipt", lottery, 1D, abbuono), Xml.XmlDocument).OuterXml

@@ -82,3 +82,20 @@ Friend Module Helpers
     End Function
 
 End Module
+
+''' <summary>Each test starts the stand-in printer on a free port and stops it.</summary>
+Public MustInherit Class StandInTests
+    Implements IDisposable
+
+    Protected ReadOnly printer As New StandInPrinter.Printer(0)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        printer.Dispose()
+    End Sub
+
+    ''' <summary>The body of the last request the stand-in received.</summary>
+    Protected Function Sent() As String
+        Return printer.Received.Last().Body
+    End Function
+
+End Class
