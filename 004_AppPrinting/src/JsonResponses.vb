@@ -20,14 +20,14 @@ Friend Class PrinterStatusResponse
         Dim doc As New Xml.XmlDocument
         doc.LoadXml(xmlResponse)
         Dim nsmgr As New Xml.XmlNamespaceManager(doc.NameTable)
-        nsmgr.AddNamespace("epos", "http://www.epson-pos.com/schemas/2011/03/epos-print")
+        nsmgr.AddNamespace("p", "http://www.epson-pos.com/schemas/2011/03/epos-print")
         nsmgr.AddNamespace("s", "http://schemas.xmlsoap.org/soap/envelope/")
-        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/epos:response", nsmgr)
+        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/p:response", nsmgr)
         success = CBool(SafeGetElementAttribute(xmlResponseNode, "success"))
         code = SafeGetElementAttribute(xmlResponseNode, "code")
         status = SafeGetElementAttribute(xmlResponseNode, "status")
-        lastCommand = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:lastCommand", nsmgr))
-        printerStatus = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:printerStatus", nsmgr))
+        lastCommand = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:lastCommand", nsmgr))
+        printerStatus = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:printerStatus", nsmgr))
     End Sub
 
     ''' <summary>
@@ -92,22 +92,22 @@ Friend Class FiscalReceiptResponse
         Dim doc As New Xml.XmlDocument
         doc.LoadXml(xmlResponse)
         Dim nsmgr As New Xml.XmlNamespaceManager(doc.NameTable)
-        nsmgr.AddNamespace("epos", "http://www.epson-pos.com/schemas/2011/03/epos-print")
+        nsmgr.AddNamespace("p", "http://www.epson-pos.com/schemas/2011/03/epos-print")
         nsmgr.AddNamespace("s", "http://schemas.xmlsoap.org/soap/envelope/")
-        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/epos:response", nsmgr)
+        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/p:response", nsmgr)
         success = CBool(SafeGetElementAttribute(xmlResponseNode, "success"))
         code = SafeGetElementAttribute(xmlResponseNode, "code")
         status = SafeGetElementAttribute(xmlResponseNode, "status")
-        lastCommand = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:lastCommand", nsmgr))
-        printerStatus = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:printerStatus", nsmgr))
-        fiscalReceiptNumber = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:fiscalReceiptNumber", nsmgr))
-        fiscalReceiptAmount = SafeGetNodeDecimalContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:fiscalReceiptAmount", nsmgr))
+        lastCommand = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:lastCommand", nsmgr))
+        printerStatus = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:printerStatus", nsmgr))
+        fiscalReceiptNumber = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:fiscalReceiptNumber", nsmgr))
+        fiscalReceiptAmount = SafeGetNodeDecimalContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:fiscalReceiptAmount", nsmgr))
         fiscalReceiptDateTime = SafeConvertDateTime(
-            SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:fiscalReceiptDate", nsmgr)),
-            SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:fiscalReceiptTime", nsmgr)),
+            SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:fiscalReceiptDate", nsmgr)),
+            SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:fiscalReceiptTime", nsmgr)),
             dateFormat
         )
-        zRepNumber = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:zRepNumber", nsmgr))
+        zRepNumber = SafeGetNodeContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:zRepNumber", nsmgr))
     End Sub
 
     Private Function SafeGetElementAttribute(xn As Xml.XmlElement, attrName As String) As String
@@ -213,17 +213,17 @@ Friend Class PrinterDateTimeResponse
         Dim doc As New Xml.XmlDocument
         doc.LoadXml(xmlResponse)
         Dim nsmgr As New Xml.XmlNamespaceManager(doc.NameTable)
-        nsmgr.AddNamespace("epos", "http://www.epson-pos.com/schemas/2011/03/epos-print")
+        nsmgr.AddNamespace("p", "http://www.epson-pos.com/schemas/2011/03/epos-print")
         nsmgr.AddNamespace("s", "http://schemas.xmlsoap.org/soap/envelope/")
-        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/epos:response", nsmgr)
+        Dim xmlResponseNode As Xml.XmlElement = doc.SelectSingleNode("/s:Envelope/s:Body/p:response", nsmgr)
         success = CBool(SafeGetElementAttribute(xmlResponseNode, "success"))
         code = SafeGetElementAttribute(xmlResponseNode, "code")
         [status] = SafeGetElementAttribute(xmlResponseNode, "status")
-        day = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:day", nsmgr))
-        month = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:month", nsmgr))
-        year = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:year", nsmgr))
-        hour = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:hour", nsmgr))
-        minute = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/epos:response/epos:minute", nsmgr))
+        day = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:day", nsmgr))
+        month = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:month", nsmgr))
+        year = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:year", nsmgr))
+        hour = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:hour", nsmgr))
+        minute = SafeGetNodeIntegerContent(doc.SelectSingleNode("/s:Envelope/s:Body/p:response/p:minute", nsmgr))
     End Sub
 
     Private Function SafeGetElementAttribute(xn As Xml.XmlElement, attrName As String) As String

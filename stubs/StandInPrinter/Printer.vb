@@ -2,7 +2,7 @@
 ' It listens on 127.0.0.1, reads each POSTed SOAP body and answers it from a little state of its
 ' own: the Z (closure) number, the receipt number, the day's total, the receipts it issued, the
 ' e-mail copy address and the display text. It answers two forms: "/cgi-bin/fpmate.cgi" (the
-' ePOS elements of 002) and "/hasar<DeviceID>" (the directIO commands of 001).
+' printer elements of 002) and "/hasar<DeviceID>" (the directIO commands of 001).
 Imports System.Globalization
 Imports System.IO
 Imports System.Net
@@ -16,13 +16,13 @@ Public Class Printer
     Implements IDisposable
 
     Private Const SoapNs As String = "http://schemas.xmlsoap.org/soap/envelope/"
-    Private Const EposNs As String = "http://www.epson-pos.com/schemas/2011/03/epos-print"
+    Private Const PrintNs As String = "http://www.epson-pos.com/schemas/2011/03/epos-print"
     Private Const SpgNs As String = "http://www.brarevia.org/Schemas/2001/"
     Private Shared ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
 
     Private Enum Form
         Fpmate
-        Epos
+        Print
         Spg
     End Enum
 
@@ -120,7 +120,7 @@ Public Class Printer
         stream.Write(bytes, 0, bytes.Length)
     End Sub
 
-    ''' <summary>The ePOS elements of 002, answered as soapenv:Envelope/soapenv:Body/response.</summary>
+    ''' <summary>The printer elements of 002, answered as soapenv:Envelope/soapenv:Body/response.</summary>
     Private Function AnswerFpmate(doc As XmlDocument) As String
         Dim command As XmlElement = CType(doc.DocumentElement.SelectSingleNode("*/*/*"), XmlElement)
         Select Case If(command Is Nothing, String.Empty, command.LocalName)
@@ -128,7 +128,7 @@ Public Class Printer
                 Return Receipt(Form.Fpmate, doc, "d/M/yyyy", "H:mm")
             Case "printRecMessage"
                 Dim parts() As String = command.GetAttribute("message").Split(" "c)
-                Return Void(Form.Fpmate, parts(0) = "VOID" AndAlso parts.Length > 2, parts(1) & "-" & parts(2))
+                Return Void(Form.Fpmate, parts(0) = "VOID", String.Join("-", parts.Skip(1).Take(2)))
             Case "printZReport", "printXZReport"
                 Return Report(Form.Fpmate, True)
             Case "printXReport"
@@ -156,47 +156,47 @@ Public Class Printer
         Return Reply(Form.Fpmate, False, "UNKNOWN_COMMAND")
     End Function
 
-    ''' <summary>The directIO commands of 001, answered as s:Envelope/s:Body/response in the ePOS
+    ''' <summary>The directIO commands of 001, answered as s:Envelope/s:Body/response in the printer
     ''' namespace, or as spg:Response for the serial and e-mail commands.</summary>
     Private Function AnswerHasar(doc As XmlDocument) As String
         Dim ios As XmlNodeList = doc.GetElementsByTagName("directIO")
         For Each io As XmlElement In ios
             If io.GetAttribute("command") = "1790" Then
                 Dim data As String = io.GetAttribute("data")
-                If Not data.Contains("<receiptData>") Then Return Receipt(Form.Epos, doc, String.Empty, "yyyy-MM-dd'T'HH:mm:ss")
+                If Not data.Contains("<receiptData>") Then Return Receipt(Form.Print, doc, String.Empty, "yyyy-MM-dd'T'HH:mm:ss")
                 Dim fragment As New XmlDocument()
                 fragment.LoadXml("<v>" & data.Substring(data.IndexOf("<"c)) & "</v>")
-                Return Void(Form.Epos, True, fragment.SelectSingleNode("v/receiptData").InnerText)
+                Return Void(Form.Print, True, fragment.SelectSingleNode("v/receiptData").InnerText)
             End If
         Next
-        If ios.Count = 0 Then Return Reply(Form.Epos, False, "UNKNOWN_COMMAND")
+        If ios.Count = 0 Then Return Reply(Form.Print, False, "UNKNOWN_COMMAND")
         Dim first As XmlElement = CType(ios(0), XmlElement)
         Dim fields() As String = first.GetAttribute("data").Split(","c)
         If first.GetAttribute("command") = "1000" AndAlso fields.Length > 2 Then
             Display = String.Join(",", fields.Skip(2))
-            Return Reply(Form.Epos, True, String.Empty, "lastcommand", "1000")
+            Return Reply(Form.Print, True, String.Empty, "lastcommand", "1000")
         End If
-        If first.GetAttribute("command") <> "1100" OrElse fields.Length < 2 Then Return Reply(Form.Epos, False, "UNKNOWN_COMMAND")
+        If first.GetAttribute("command") <> "1100" OrElse fields.Length < 2 Then Return Reply(Form.Print, False, "UNKNOWN_COMMAND")
         Select Case fields(1)
             Case "21", "13"
-                Return Report(Form.Epos, True)
+                Return Report(Form.Print, True)
             Case "39"
-                Return Report(Form.Epos, False)
+                Return Report(Form.Print, False)
             Case "17", "10"
-                Return Reply(Form.Epos, True, String.Empty, "lastcommand", "1100," & fields(1), "cpurel", State())
+                Return Reply(Form.Print, True, String.Empty, "lastcommand", "1100," & fields(1), "cpurel", State())
             Case "20"
-                Return RealTimeStatus(Form.Epos)
+                Return RealTimeStatus(Form.Print)
             Case "19"
                 Return Reply(Form.Spg, True, String.Empty, "LastCommand", "1100,19", "ResponseCommand", "19", "ResponseData", DeviceData)
             Case "18"
-                Return DateReply(Form.Epos)
+                Return DateReply(Form.Print)
         End Select
         If fields(1).StartsWith("5") AndAlso fields(1).Length >= 8 Then
             ' "5" operator(2) "00" flag "00" address(64) spaces(64)
             Email = If(fields(1).Substring(5, 1) = "3", fields(1).Substring(8).Trim(), String.Empty)
             Return Reply(Form.Spg, True, String.Empty, "LastCommand", "1100,5", "ResponseCommand", "5")
         End If
-        Return Reply(Form.Epos, False, "UNKNOWN_COMMAND")
+        Return Reply(Form.Print, False, "UNKNOWN_COMMAND")
     End Function
 
     ''' <summary>Adds up the sale lines less the refund lines; a receipt with neither is refused.</summary>
@@ -252,7 +252,7 @@ Public Class Printer
         Dim values() As String = {DeviceType, "02", If(ReceiptNumber > 0, "08", "07"), If(ReceiptNumber > 0, "1", "0"), "0", ReceiptNumber.ToString(), "0", "0", Date.Today.AddYears(1).ToString("yyyyMMdd"), Date.Today.AddYears(1).ToString("yyyyMMdd"), "0", "0"}
         Dim fields As New List(Of String)
         For i As Integer = 0 To names.Length - 1
-            fields.Add(If(f = Form.Epos, names(i).ToLowerInvariant(), names(i)))
+            fields.Add(If(f = Form.Print, names(i).ToLowerInvariant(), names(i)))
             fields.Add(values(i))
         Next
         Return Reply(f, True, String.Empty, fields.ToArray())
@@ -278,8 +278,8 @@ Public Class Printer
         Select Case f
             Case Form.Fpmate
                 Return "<soapenv:Envelope xmlns:soapenv=""" & SoapNs & """><soapenv:Body><response " & attributes & "><addInfo>" & inner.ToString() & "</addInfo></response></soapenv:Body></soapenv:Envelope>"
-            Case Form.Epos
-                Return "<s:Envelope xmlns:s=""" & SoapNs & """><s:Body><response xmlns=""" & EposNs & """ " & attributes & ">" & inner.ToString() & "</response></s:Body></s:Envelope>"
+            Case Form.Print
+                Return "<s:Envelope xmlns:s=""" & SoapNs & """><s:Body><response xmlns=""" & PrintNs & """ " & attributes & ">" & inner.ToString() & "</response></s:Body></s:Envelope>"
             Case Else
                 Return "<soapenv:Envelope xmlns:soapenv=""" & SoapNs & """><soapenv:Body><spg:Response xmlns:spg=""" & SpgNs & """ " & attributes & ">" & inner.ToString() & "</spg:Response></soapenv:Body></soapenv:Envelope>"
         End Select

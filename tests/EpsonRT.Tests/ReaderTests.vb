@@ -6,7 +6,7 @@ Imports Soap002 = EpsonRT
 Public Class ReaderTests
 
     ''' <summary>A reply in the form 004's readers read.</summary>
-    Private Shared Function Epos(attributes As String, children As String) As String
+    Private Shared Function Rt(attributes As String, children As String) As String
         Return "<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Body><response xmlns=""http://www.epson-pos.com/schemas/2011/03/epos-print"" " &
             attributes & ">" & children & "</response></s:Body></s:Envelope>"
     End Function
@@ -19,22 +19,22 @@ Public Class ReaderTests
 
     <Fact>
     Public Sub SuccessText_IsTrueFalseOrANumber_OtherTextThrows()
-        Assert.True(New FiscalReceiptResponse(Epos("success=""True""", ""), "").success)
-        Assert.True(New StatusResponse(Epos("success=""1""", "")).success)
-        Assert.False(New ZReportResponse(Epos("success=""false""", "")).success)
-        Assert.Throws(Of InvalidCastException)(Function() New PrinterStatusResponse(Epos("success=""yes""", "")))
+        Assert.True(New FiscalReceiptResponse(Rt("success=""True""", ""), "").success)
+        Assert.True(New StatusResponse(Rt("success=""1""", "")).success)
+        Assert.False(New ZReportResponse(Rt("success=""false""", "")).success)
+        Assert.Throws(Of InvalidCastException)(Function() New PrinterStatusResponse(Rt("success=""yes""", "")))
         Assert.True(New Soap002.SoapCommandResponse(Fpmate("success=""TRUE""", "")).success)
         Assert.Throws(Of InvalidCastException)(Function() New Soap002.SoapPrintReportResponse(Fpmate("success=""yes""", "")))
     End Sub
 
     <Fact>
     Public Sub MissingElements_GiveEmptyValuesAndNoKey_AMissingResponseOrDateThrows()
-        Dim receipt As New FiscalReceiptResponse(Epos("success=""true""", "<fiscalReceiptNumber>7</fiscalReceiptNumber>"), "")
+        Dim receipt As New FiscalReceiptResponse(Rt("success=""true""", "<fiscalReceiptNumber>7</fiscalReceiptNumber>"), "")
         Assert.Equal(String.Empty, receipt.GetFiscalReceiptKey())
         Assert.Equal(0D, receipt.fiscalReceiptAmount)
         Assert.Throws(Of InvalidCastException)(Function() New StatusResponse("<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Body/></s:Envelope>"))
-        Assert.Equal(String.Empty, New RealTimeStatusResponse(Epos("success=""true""", "")).rtType)
-        Assert.Throws(Of ArgumentOutOfRangeException)(Function() New PrinterDateTimeResponse(Epos("success=""true""", "<month>12</month><year>2026</year>")).ToDateTime())
+        Assert.Equal(String.Empty, New RealTimeStatusResponse(Rt("success=""true""", "")).rtType)
+        Assert.Throws(Of ArgumentOutOfRangeException)(Function() New PrinterDateTimeResponse(Rt("success=""true""", "<month>12</month><year>2026</year>")).ToDateTime())
         Dim print002 As New Soap002.SoapPrintResponse(Fpmate("success=""true""", "<zRepNumber>3</zRepNumber>"), "d/M/yyyy H:m")
         Assert.Equal(String.Empty, print002.GetReceiptNumber())
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() New Soap002.SoapGetDateResponse(Fpmate("success=""true""", "<day>15</day><month>12</month>")).GetDate())
@@ -43,8 +43,8 @@ Public Class ReaderTests
     <Fact>
     Public Sub ReceiptDate_IsParsedWithTheFormat_OrThrowsWithInputAndFormat()
         Dim dated As String = "<fiscalReceiptDate>15/12/2026</fiscalReceiptDate><fiscalReceiptTime>9:05</fiscalReceiptTime>"
-        Assert.Equal(New Date(2026, 12, 15, 9, 5, 0), New FiscalReceiptResponse(Epos("success=""true""", dated), "d/M/yyyy H:m").fiscalReceiptDateTime.Value)
-        Dim ex As Exception = Assert.Throws(Of Exception)(Function() New FiscalReceiptResponse(Epos("success=""true""", dated), "yyyy-MM-dd'T'HH:mm:ss"))
+        Assert.Equal(New Date(2026, 12, 15, 9, 5, 0), New FiscalReceiptResponse(Rt("success=""true""", dated), "d/M/yyyy H:m").fiscalReceiptDateTime.Value)
+        Dim ex As Exception = Assert.Throws(Of Exception)(Function() New FiscalReceiptResponse(Rt("success=""true""", dated), "yyyy-MM-dd'T'HH:mm:ss"))
         Assert.StartsWith("Response error: invalid response (date, time, format): 15/12/2026 9:05 yyyy-MM-dd'T'HH:mm:ss - ", ex.Message)
         ex = Assert.Throws(Of Exception)(Function() New Soap002.SoapPrintResponse(Fpmate("success=""true""", dated), "yyyy-MM-dd"))
         Assert.StartsWith("Errore durante il parsing della Data/Ora '15/12/2026 9:05' con il formato: 'yyyy-MM-dd'.", ex.Message)
