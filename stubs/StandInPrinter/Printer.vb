@@ -111,12 +111,8 @@ Public Class Printer
             reply = ex.Message
         End Try
         Dim bytes() As Byte = Encoding.UTF8.GetBytes(reply)
-        Send(stream, "HTTP/1.1 " & status & vbCrLf & "Content-Type: text/xml; charset=utf-8" & vbCrLf & "Content-Length: " & bytes.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
-        stream.Write(bytes, 0, bytes.Length)
-    End Sub
-
-    Private Shared Sub Send(stream As Stream, text As String)
-        Dim bytes() As Byte = Encoding.ASCII.GetBytes(text)
+        Dim header() As Byte = Encoding.ASCII.GetBytes("HTTP/1.1 " & status & vbCrLf & "Content-Type: text/xml; charset=utf-8" & vbCrLf & "Content-Length: " & bytes.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+        stream.Write(header, 0, header.Length)
         stream.Write(bytes, 0, bytes.Length)
     End Sub
 
