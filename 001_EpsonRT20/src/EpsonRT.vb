@@ -739,8 +739,9 @@ Public Class EpsonRT
             Dim urlbuilder As UriBuilder = New UriBuilder(sUrl)
             Dim uriRequest As Uri = urlbuilder.Uri
             ' The connection goes to the IP in IndirizzoIP while scheme, path and query come from
-            ' the built URL, so routing by host name is bypassed.
-            Dim Uridest As String = uriRequest.Scheme & "://" & sIpAddr & "/" & uriRequest.PathAndQuery
+            ' the built URL, so routing by host name is bypassed. The URL's port is kept unless
+            ' IndirizzoIP gives its own (a colon after any IPv6 bracket).
+            Dim Uridest As String = uriRequest.Scheme & "://" & sIpAddr & If(sIpAddr.LastIndexOf(":"c) > sIpAddr.LastIndexOf("]"c), String.Empty, ":" & uriRequest.Port) & uriRequest.PathAndQuery
 
             res = WebRequest.Create(Uridest)
             ' Host is put back to the name from IndirizzoHttp, so the receiving server still sees
@@ -817,8 +818,6 @@ Public Class EpsonRT
 
             End Select
         Next
-        'footer
-        sstringa &= "</printerCommand>"
         'cf
         If Not String.IsNullOrEmpty(sCodiceFiscaleLotteria) Then
             ' Only codes of exactly 8 or 16 characters produce a command. Any other non-empty
@@ -857,6 +856,7 @@ Public Class EpsonRT
         sstringa &= "<directIO command=""1020"" data="""" />"
 
         'footer
+        sstringa &= "</printerCommand>"
         sstringa &= "</s:Body></s:Envelope>"
 
         ' LoadXml parses the assembled text, so any markup the inserted values leave unescaped
@@ -1219,7 +1219,8 @@ Public Class EpsonRT
 
         ' Backslash, quote and apostrophe get a backslash prefix. Backslash is replaced first so
         ' the prefixes added afterwards are not doubled. Example: "L'acqua" becomes "L\'acqua".
-        Return st2.Replace("\", "\\").Replace("""", "\""").Replace("'", "\'")
+        ' The result is then escaped for the XML attribute it goes into, so "&" and "<" are kept.
+        Return SecurityElement.Escape(st2.Replace("\", "\\").Replace("""", "\""").Replace("'", "\'"))
     End Function
 
     ''' <summary>

@@ -152,10 +152,11 @@ Public Class Printer
         Return Reply(Form.Fpmate, False, "UNKNOWN_COMMAND")
     End Function
 
-    ''' <summary>The directIO commands of 001, answered as s:Envelope/s:Body/response in the printer
-    ''' namespace, or as spg:Response for the serial and e-mail commands.</summary>
+    ''' <summary>The directIO commands of 001 inside its printerCommand (the printer namespace),
+    ''' answered as s:Envelope/s:Body/response in that namespace, or as spg:Response for the serial
+    ''' and e-mail commands. Sale lines whose total is not among them are refused.</summary>
     Private Function AnswerHasar(doc As XmlDocument) As String
-        Dim ios As XmlNodeList = doc.GetElementsByTagName("directIO")
+        Dim ios As XmlNodeList = doc.GetElementsByTagName("directIO", PrintNs)
         For Each io As XmlElement In ios
             If io.GetAttribute("command") = "1790" Then
                 Dim data As String = io.GetAttribute("data")
@@ -165,6 +166,7 @@ Public Class Printer
                 Return Void(Form.Print, True, fragment.SelectSingleNode("v/receiptData").InnerText)
             End If
         Next
+        If doc.GetElementsByTagName("printRecItem", PrintNs).Count > 0 Then Return Reply(Form.Print, False, "RECEIPT_NOT_CLOSED")
         If ios.Count = 0 Then Return Reply(Form.Print, False, "UNKNOWN_COMMAND")
         Dim first As XmlElement = CType(ios(0), XmlElement)
         Dim fields() As String = first.GetAttribute("data").Split(","c)

@@ -119,7 +119,9 @@ Public Class Driver001Tests
         Dim routed As New Driver("http://printer.invalid:" & printer.Port & "/", "127.0.0.1:" & printer.Port)
         Assert.Equal("I", routed.GetTipoDispositivo())
         Assert.Equal("printer.invalid", printer.Received.Last().Host)
-        Assert.Equal("//hasar00000001?timeout=10000", printer.Received.Last().Target)
+        Assert.Equal("/hasar00000001?timeout=10000", printer.Received.Last().Target)
+        ' An IP without a port keeps the address's port.
+        Assert.Equal("I", New Driver("http://printer.invalid:" & printer.Port, "127.0.0.1").GetTipoDispositivo())
     End Sub
 
     ' The rules the jobs rest on.
@@ -187,9 +189,9 @@ Public Class Driver001Tests
 
     <Fact>
     Public Sub Text_IsCleanedOnSaleLines()
-        driver.AggiungiRiga("Caffè, L'acqua ""Rosso""~", 1, 1D, 1)
+        driver.AggiungiRiga("Caffè, L'acqua ""Rosso""~ & <Co>", 1, 1D, 1)
         Dim xml As String = CType(CallPrivate(driver, "CreateScontrinoXML", String.Empty, 1D, 0D), Xml.XmlDocument).OuterXml
-        Assert.Equal({"Caff. L\'acqua  \'\'  Rosso \'\'  "}, Values(xml, "printRecItem", "description"))
+        Assert.Equal({"Caff. L\'acqua  \'\'  Rosso \'\'   & <Co>"}, Values(xml, "printRecItem", "description"))
     End Sub
 
     <Fact>
