@@ -590,7 +590,7 @@ Public Class EpsonRT
 
         If Not String.IsNullOrEmpty(ip) Then
             Dim uri As Uri = New UriBuilder(url).Uri
-            myWebRequest = Net.WebRequest.Create(uri.Scheme & "://" & ip & "/" & uri.PathAndQuery)
+            myWebRequest = Net.WebRequest.Create(uri.Scheme & "://" & ip & uri.PathAndQuery)
             myWebRequest.Proxy = New Net.WebProxy(uri.Authority, False)
         Else
             myWebRequest = Net.WebRequest.Create(url)
@@ -654,7 +654,7 @@ Public Class EpsonRT
                     Throw New Exception("Errore durante la Stampa Scontrino: quantità zero")
                 End If
             ElseIf item.ItemType = Item.ItemTypeEnum.Text Then
-                soapEnvelopeString &= "      <printRecMessage operator=""" & Me.GetOperatore & """ messageType=""4"" message =""" & item.Description & """/>" & vbCrLf
+                soapEnvelopeString &= "      <printRecMessage operator=""" & Me.GetOperatore & """ messageType=""4"" message =""" & Security.SecurityElement.Escape(item.Description) & """/>" & vbCrLf
             End If
         Next
 
@@ -744,9 +744,9 @@ Public Class EpsonRT
         soapEnvelopeString &= "<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/"">" & vbCrLf
         soapEnvelopeString &= "  <s:Body>"
         soapEnvelopeString &= "   <printerCommand>"
-        ' The text is cut to 40 characters and inserted without ClearString. It must not
-        ' contain quotes, "<" or "&".
-        soapEnvelopeString &= "       <displayText operator=""" & Me.GetOperatore & """ data=""" & Left(sTesto, 40) & """/>" & vbCrLf
+        ' The text is cut to 40 characters and escaped, not passed through ClearString, so quotes,
+        ' "<" and "&" are shown as they are.
+        soapEnvelopeString &= "       <displayText operator=""" & Me.GetOperatore & """ data=""" & Security.SecurityElement.Escape(Left(sTesto, 40)) & """/>" & vbCrLf
         soapEnvelopeString &= "   </printerCommand>"
         soapEnvelopeString &= "  </s:Body>"
         soapEnvelopeString &= "</s:Envelope>" & vbCrLf

@@ -83,11 +83,11 @@ Friend Class SoapCommandResponse
     ''' </summary>
     Public Overrides Function ToString() As String
         Dim sText As String = String.Empty
-        If Not String.IsNullOrEmpty(cpuRel) Then
+        If Not String.IsNullOrEmpty(status) Then
             If Not String.IsNullOrEmpty(sText) Then
                 sText &= vbNewLine
             End If
-            sText &= "printerStatus: " & cpuRel
+            sText &= "printerStatus: " & status
         End If
         If Not String.IsNullOrEmpty(code) Then
             If Not String.IsNullOrEmpty(sText) Then

@@ -14,7 +14,7 @@ Public Class Driver002Tests
 
     <Fact>
     Public Sub Display_ShowsTheTextCutAt40()
-        Dim text As String = "Totale 12.50 grazie della visita, a domani"
+        Dim text As String = "Totale <12.50> & ""grazie"" della visita, a domani"
         Assert.True(driver.VisualizzaDisplay(text))
         Assert.Equal(text.Substring(0, 40), printer.Display)
     End Sub
@@ -22,12 +22,12 @@ Public Class Driver002Tests
     <Fact>
     Public Sub Receipt_PrintsOnceTheTrialBoxIsClosed()
         driver.AggiungiRiga("Pane", 2, 1.5D, 1)
-        driver.AggiungiTesto("Grazie")
+        driver.AggiungiTesto("Grazie & <arrivederci>")
         Assert.Equal("0001-0001", WithTrialBox(Function() driver.StampaScontrino(3D)))
         driver.AggiungiRiga("Vino", 1, 4.25D, 2)
         Assert.Equal("0001-0002", WithTrialBox(Function() driver.StampaScontrino(5D)))
         Assert.Equal(7.25D, printer.DayTotal)
-        Assert.Contains("Grazie", Values(printer.Received(0).Body, "printRecMessage", "message"))
+        Assert.Contains("Grazie & <arrivederci>", Values(printer.Received(0).Body, "printRecMessage", "message"))
         Assert.Empty(driver.Items)
     End Sub
 
@@ -118,7 +118,7 @@ Public Class Driver002Tests
     Public Sub IpRoute_GoesToTheIpThroughTheAddressHost()
         Dim routed As New Driver("http://127.0.0.1:" & printer.Port, "printer.invalid")
         Assert.Equal("I", routed.GetTipoDispositivo())
-        Assert.Equal("http://printer.invalid//cgi-bin/fpmate.cgi?devid=local_printer&timeout=10000", printer.Received.Last().Target)
+        Assert.Equal("http://printer.invalid/cgi-bin/fpmate.cgi?devid=local_printer&timeout=10000", printer.Received.Last().Target)
     End Sub
 
     ' The rules the jobs rest on.
