@@ -72,9 +72,9 @@ Friend Class SoapPrintReportResponse
 
     Public Function GetDailyAmount() As Decimal
         If Not String.IsNullOrEmpty(Me.dailyAmount) Then
-            ' CDec follows the current culture's decimal separator. Empty gives 0, but text that
-            ' is not a number throws.
-            Return CDec(Me.dailyAmount)
+            ' Read in the invariant culture, as the device writes a point. Empty gives 0, but text
+            ' that is not a number throws.
+            Return Decimal.Parse(Me.dailyAmount, Globalization.CultureInfo.InvariantCulture)
         Else
             ' A missing or empty amount counts as zero, not as an error.
             Return CDec(0)
@@ -182,7 +182,7 @@ Friend Class SoapPrintResponse
             If Not String.IsNullOrEmpty(oElement.InnerText) Then
                 ' Same rules as GetDailyAmount: missing or empty gives 0, and non-numeric text
                 ' throws.
-                nValue = CDec(oElement.InnerText)
+                nValue = Decimal.Parse(oElement.InnerText, Globalization.CultureInfo.InvariantCulture)
             Else
             End If
         Else

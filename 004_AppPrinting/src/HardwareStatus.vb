@@ -459,9 +459,9 @@ Class ZReportResponse
         Dim value As Decimal
 
         If Not String.IsNullOrEmpty(dailyAmount) Then
-            ' CDec parses with the current culture. For example, "12.50" gives 12.50 where "." is
-            ' the decimal separator. Text it cannot parse throws InvalidCastException.
-            value = CDec(dailyAmount)
+            ' Parsed in the invariant culture, so "12.50" gives 12.50 whatever the thread's culture.
+            ' Text it cannot parse throws FormatException.
+            value = Decimal.Parse(dailyAmount, Globalization.CultureInfo.InvariantCulture)
         Else
             value = 0
         End If

@@ -128,14 +128,14 @@ Friend Class FiscalReceiptResponse
 
     ''' <summary>
     ''' A missing or empty amount gives 0, the default Decimal, so a zero amount cannot be told
-    ''' apart from an absent one. CDec reads the text in the current culture, so the decimal
-    ''' separator depends on the thread.
+    ''' apart from an absent one. The text is read in the invariant culture, as the device writes
+    ''' it with a point, whatever the thread's culture.
     ''' </summary>
     Private Function SafeGetNodeDecimalContent(xn As Xml.XmlElement) As Decimal
         Dim retVal As Decimal = Nothing
         If xn IsNot Nothing Then
             If Not String.IsNullOrEmpty(xn.InnerText) Then
-                retVal = CDec(xn.InnerText)
+                retVal = Decimal.Parse(xn.InnerText, Globalization.CultureInfo.InvariantCulture)
             End If
         End If
         Return retVal

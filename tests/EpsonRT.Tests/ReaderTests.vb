@@ -51,6 +51,20 @@ Public Class ReaderTests
     End Sub
 
     <Fact>
+    Public Sub Amounts_AreReadWithAPoint_WhateverTheThreadCulture()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
+        Try
+            Assert.Equal(12.5D, New FiscalReceiptResponse(Rt("success=""true""", "<fiscalReceiptAmount>12.50</fiscalReceiptAmount>"), "").fiscalReceiptAmount)
+            Assert.Equal(12.5D, New ZReportResponse(Rt("success=""true""", "<DailyAmount>12.50</DailyAmount>")).GetDailyAmountValue())
+            Assert.Equal(12.5D, New Soap002.SoapPrintResponse(Fpmate("success=""true""", "<fiscalReceiptAmount>12.50</fiscalReceiptAmount>"), "").fiscalReceiptAmount)
+            Assert.Equal(12.5D, New Soap002.SoapPrintReportResponse(Fpmate("success=""true""", "<dailyAmount>12.50</dailyAmount>")).GetDailyAmount())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Serial_NeedsExactly12Characters()
         Dim spg As String = "<soapenv:Envelope xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/""><soapenv:Body><spg:Response xmlns:spg=""http://www.brarevia.org/Schemas/2001/"" success=""true""><spg:ResponseData>{0}</spg:ResponseData></spg:Response></soapenv:Body></soapenv:Envelope>"
         Assert.Equal("EFMCD123456", New PrinterResponse(String.Format(spg, "AB123456CDEF")).ReorderResponseData("M"))
