@@ -17,26 +17,26 @@ Public Class Item
         Me.Quantity = itemQuantity
         Me.Price = itemPrice
         Me.Vat = itemVat
-        Me.ItemUDGType = ItemUDGTypeValues.YPrintedItem
+        Me.ItemType = ItemTypeEnum.Item
     End Sub
 
     ''' <summary>
-    ''' Quantity, Price and Vat keep their field defaults (0, zero, 1) here, so only ItemUDGType
+    ''' Quantity, Price and Vat keep their field defaults (0, zero, 1) here, so only ItemType
     ''' tells a text line from a sold item.
     ''' </summary>
     Friend Sub New(ByVal itemDescription As String)
         Me.Description = itemDescription
-        Me.ItemUDGType = ItemUDGTypeValues.NPrintedItem
+        Me.ItemType = ItemTypeEnum.Text
     End Sub
 
 #End Region
 
 #Region " Properties "
 
-    Friend ReadOnly ItemUDGType As ItemUDGTypeValues = ItemUDGTypeValues.YPrintedItem
+    Friend ReadOnly ItemType As ItemTypeEnum = ItemTypeEnum.Item
     Public ReadOnly Description As String = String.Empty
 
-#Region " YPrintedItem Properties "
+#Region " Item Properties "
 
     Public ReadOnly Quantity As Integer = 0
     Public ReadOnly Price As Decimal = Decimal.Zero
@@ -48,9 +48,9 @@ Public Class Item
 
 #Region " Enums "
 
-    Friend Enum ItemUDGTypeValues As Integer
-        YPrintedItem = 0
-        NPrintedItem = 1
+    Friend Enum ItemTypeEnum As Integer
+        Item = 0
+        Text = 1
     End Enum
 
 #End Region

@@ -795,8 +795,8 @@ Public Class EpsonRT
         sstringa += "<directIO command=""1100"" data=""," & OperatoreToStringLow() & ",0"" />"
         'Body dello scontrino
         For Each oItem As Item In Me._Items
-            Select Case oItem.ItemUDGType
-                Case Item.ItemUDGTypeValues.YPrintedItem
+            Select Case oItem.ItemType
+                Case Item.ItemTypeEnum.Item
                     ' A positive quantity is a sale line; a negative one is a refund line sent
                     ' with the absolute value.
                     If (oItem.Quantity > 0) Then
@@ -811,7 +811,7 @@ Public Class EpsonRT
                         ' because the document is built before the request is made.
                         Throw New Exception("Uuuupssss, un valore di quantita a zero, nn posso onorare la stampa")
                     End If
-                Case Item.ItemUDGTypeValues.NPrintedItem
+                Case Item.ItemTypeEnum.Text
                     ' Plain text lines are escaped with SecurityElement.Escape, not CleanText, so
                     ' commas and non-ASCII characters are kept.
                     sstringa &= "<directIO command=""1800"" data="",0," & OperatoreToStringLow() & "," & SecurityElement.Escape(oItem.Description) & ",1,1"" />"
