@@ -114,16 +114,16 @@ Friend Class PrinterResponse
 
 	''' <summary>
 	''' Only a 12-character responseData is handled; anything else returns an empty string. Mid is
-	''' 1-based. For example, "ABCDEFGHIJKL" with separator "/" gives "KL/IJCDEFGH".
+	''' 1-based. For example, "ABCDEFGHIJKL" with device type "M" gives "KLMIJCDEFGH".
 	''' </summary>
-	Public Function ReorderResponseData(ByVal separator As String) As String
+	Public Function ReorderResponseData(ByVal deviceType As String) As String
 		If Not String.IsNullOrEmpty(responseData) Then
 			If responseData.Length = 12 Then
-				Dim dateString = Mid(responseData, 1, 2)
-				Dim timeString = Mid(responseData, 3, 6)
-				Dim dayofWeekString = Mid(responseData, 9, 2)
-				Dim monthString = Mid(responseData, 11, 2)
-				Return monthString & separator & dayofWeekString & timeString
+				Dim fwMinor = Mid(responseData, 1, 2)
+				Dim progNumber = Mid(responseData, 3, 6)
+				Dim fwMajor = Mid(responseData, 9, 2)
+				Dim memory = Mid(responseData, 11, 2)
+				Return memory & deviceType & fwMajor & progNumber
 			End If
 		End If
 		Return String.Empty
