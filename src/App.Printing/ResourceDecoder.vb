@@ -71,12 +71,12 @@ Friend Class ResourceDecoder
         Dim stmb = TryCast(source, Stream)
         Dim stm1 = stmb
         Dim ms1 As MemoryStream = Nothing
-        Dim p_0 = 1
+        Dim byteIndex = 1
         ' Skips three leading bytes. The fourth byte holds the flags: 2 means encrypted and 8
         ' means compressed.
-        While p_0 < 4
-            Dim x1 = stmb.ReadByte()
-            p_0 += 1
+        While byteIndex < 4
+            stmb.ReadByte()
+            byteIndex += 1
         End While
 
         Dim h As UShort = CUShort(stmb.ReadByte())
@@ -90,11 +90,11 @@ Friend Class ResourceDecoder
             Dim dscp = New DESCryptoServiceProvider()
             ' get IV (8 bytes)
             Dim IV = New Byte(7) {}
-            Dim IVlen = stmb.Read(IV, 0, 8)
+            stmb.Read(IV, 0, 8)
             dscp.IV = IV
             ' get the key (8 bytes)
             Dim DESKey = New Byte(7) {}
-            Dim keylen = stmb.Read(DESKey, 0, 8)
+            stmb.Read(DESKey, 0, 8)
             Dim zeros = True
             For Each v As Byte In DESKey
                 If v <> 0 Then
@@ -117,7 +117,6 @@ Friend Class ResourceDecoder
             End If
             ms2.SetLength(0)
             ms2.Position = 0
-            Dim lastLen As Integer
             Dim transform = dscp.CreateDecryptor()
             Dim blockSize = transform.InputBlockSize
             Dim outBlock = New Byte(transform.OutputBlockSize - 1) {}
@@ -126,12 +125,12 @@ Friend Class ResourceDecoder
             Dim written As Integer
             ' The loop leaves the last block for TransformFinalBlock, which removes the padding.
             While pos + blockSize < stmb.Length
-                Dim readLen = stmb.Read(inBlock, 0, blockSize)
+                stmb.Read(inBlock, 0, blockSize)
                 written = transform.TransformBlock(inBlock, 0, blockSize, outBlock, 0)
                 ms2.Write(outBlock, 0, written)
                 pos += blockSize
             End While
-            lastLen = stmb.Read(inBlock, 0, CInt(stmb.Length - pos))
+            stmb.Read(inBlock, 0, CInt(stmb.Length - pos))
             Dim finalBlock = transform.TransformFinalBlock(inBlock, 0, CInt(stmb.Length - pos))
             ms2.Write(finalBlock, 0, finalBlock.Length)
             ' When both flags are set, decompression reads the decrypted buffer, so decryption
@@ -154,15 +153,15 @@ Friend Class ResourceDecoder
             ms3.SetLength(0)
             ms3.Position = 0
             Dim z = New DeflateStream(stm1, CompressionMode.Decompress)
-            Dim count1 = 1000
-            Dim data1 = New Byte(count1 - 1) {}
-            Dim read__1 As Integer
+            Dim bufferSize = 1000
+            Dim buffer = New Byte(bufferSize - 1) {}
+            Dim bytesRead As Integer
             Do
-                read__1 = z.Read(data1, 0, count1)
-                If read__1 > 0 Then
-                    ms3.Write(data1, 0, read__1)
+                bytesRead = z.Read(buffer, 0, bufferSize)
+                If bytesRead > 0 Then
+                    ms3.Write(buffer, 0, bytesRead)
                 End If
-            Loop While read__1 >= count1
+            Loop While bytesRead >= bufferSize
             ms1 = ms3
         End If
 
@@ -181,7 +180,7 @@ Friend Class ResourceDecoder
         inflateCapacity = Int32.MinValue
         ms2 = New MemoryStream(0)
         ms3 = New MemoryStream(0)
-        syncRoot = New [Object]()
+        syncRoot = New Object()
     End Sub
 
 
