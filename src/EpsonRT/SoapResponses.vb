@@ -77,7 +77,7 @@ Friend Class SoapPrintReportResponse
             Return Decimal.Parse(Me.dailyAmount, Globalization.CultureInfo.InvariantCulture)
         Else
             ' A missing or empty amount counts as zero, not as an error.
-            Return CDec(0)
+            Return 0
         End If
     End Function
 
@@ -177,7 +177,7 @@ Friend Class SoapPrintResponse
     End Function
 
     Private Function GetDecimal(ByVal oElement As Xml.XmlElement) As Decimal
-        Dim nValue As Decimal = CDec(0)
+        Dim nValue As Decimal = 0
         If oElement IsNot Nothing Then
             If Not String.IsNullOrEmpty(oElement.InnerText) Then
                 ' Same rules as GetDailyAmount: missing or empty gives 0, and non-numeric text
@@ -331,8 +331,7 @@ Friend Class SoapGetDateResponse
     Public Function GetDate() As Date
         ' A missing day, month or year reads as 0, and the Date constructor throws for that.
         ' Seconds are always 0.
-        Dim dDate As Date = New Date(Me.year, Me.month, Me.day, Me.hour, Me.minute, 0)
-        Return dDate
+        Return New Date(Me.year, Me.month, Me.day, Me.hour, Me.minute, 0)
     End Function
 End Class
 
@@ -495,8 +494,7 @@ Friend Class SoapSerialResponse
             Dim mod_memory As String = Mid(Me.responseData, 11, 2)
             ' The order differs from the reply and the minor part is left out. With the example
             ' above and sRTType "X" this gives "EFXCD123456".
-            Dim serial As String = mod_memory & sRTType & mod_fw_major & prog_number
-            Return serial
+            Return mod_memory & sRTType & mod_fw_major & prog_number
         End If
         Return String.Empty
     End Function

@@ -51,7 +51,7 @@ Friend Class frmAbout
     ''' Returns "unknow" when the attribute is absent or reflection throws.
     ''' </summary>
     Private Function GetAssemblyVersion() As String
-        Dim oAssembly As Assembly = [System].Reflection.Assembly.GetExecutingAssembly()
+        Dim oAssembly As Assembly = Assembly.GetExecutingAssembly()
         Dim oAttribute As Attribute = Nothing
         Try
             GetAssemblyVersion = "unknow"

@@ -691,7 +691,7 @@ Public Class EpsonRT
             If lEpsonReponse.success Then
                 ' The date is returned on success; failures throw, so the caller never gets
                 ' Nothing back from a completed request.
-                Return New Date?(lEpsonReponse.ToDateTime())
+                Return lEpsonReponse.ToDateTime()
             Else
                 Throw New Exception("Errore Chiamata Stampa" & lEpsonReponse.ToString())
             End If
@@ -736,8 +736,7 @@ Public Class EpsonRT
         ' A blank or whitespace IndirizzoIP means a direct request to the built URL.
         If (Not String.IsNullOrWhiteSpace(sIpAddr)) Then
 
-            Dim urlbuilder As UriBuilder = New UriBuilder(sUrl)
-            Dim uriRequest As Uri = urlbuilder.Uri
+            Dim uriRequest As Uri = New UriBuilder(sUrl).Uri
             ' The connection goes to the IP in IndirizzoIP while scheme, path and query come from
             ' the built URL, so routing by host name is bypassed. The URL's port is kept unless
             ' IndirizzoIP gives its own (a colon after any IPv6 bracket).
