@@ -696,7 +696,6 @@ Public Class EpsonRT
     End Function
 
     Private Function CreateSoapEnvelopeRefund(ByVal sNumero As String, ByVal oData As DateTime, ByVal sSeriale As String) As XmlDocument
-        Dim sJustif As String = String.Empty
         ' Dashes in the number become spaces and the date is written as ddMMyyyy. "0012-0034"
         ' becomes "VOID 0012 0034 " followed by the date and the serial.
         Dim sMessaggio As String = "VOID " & sNumero.Replace("-", " ") & " " & oData.ToString("ddMMyyyy") & " " & sSeriale
@@ -917,10 +916,10 @@ Public Class EpsonRT
     ''' </summary>
     Private Function GetTestoFinale() As String
         If Me.TestoFinale.Length < 46 Then
-            Dim iNumero As Integer = 46 - Me.TestoFinale.Length
-            Dim iNumero1 As Integer = iNumero \ 2
-            Dim iNumero2 As Integer = iNumero - iNumero1
-            Return Me.ClearString(New String(" "c, iNumero1) & Me.TestoFinale & New String(" "c, iNumero2))
+            Dim iSpazi As Integer = 46 - Me.TestoFinale.Length
+            Dim iSpaziSinistra As Integer = iSpazi \ 2
+            Dim iSpaziDestra As Integer = iSpazi - iSpaziSinistra
+            Return Me.ClearString(New String(" "c, iSpaziSinistra) & Me.TestoFinale & New String(" "c, iSpaziDestra))
         End If
         Return Me.ClearString(Me.TestoFinale)
     End Function
